@@ -209,7 +209,7 @@ Public Class Servicios
             Throw New ArgumentException("Error (Servicios): El RFC no esta bien formado")
         End If
 
-        Dim xmlcore As String
+        Dim xmlcore As Byte()
         Try
             xmlcore = globales.FuncionRecupXML(UUID, RFC)
             globales.CrearArchivo(xmlcore, ArchivoXML)
@@ -239,7 +239,7 @@ Public Class Servicios
             Throw New ArgumentException("Error (Servicios): La ruta del archivo timbrado debe contener una extensión *.xml")
         End If
 
-        Dim xmlcore As String
+        Dim xmlcore As Byte()
         Try
             xmlcore = globales.FuncionPruebaCFDI(globales.ArchivoBytes(ArchivoXMLSinTimbrar), "SKIME")
             globales.CrearArchivo(xmlcore, ArchivoXMLTimbrado)
@@ -280,7 +280,7 @@ Public Class Servicios
             Throw New ArgumentException("Error (Servicios): La key debe contener como mínimo un caracter")
         End If
 
-        Dim xmlcore As String
+        Dim xmlcore As Byte()
         Try
             ' The file is read from the path as given, not the trimmed, lower-cased form used by
             ' the existence check.
@@ -398,7 +398,7 @@ Public Class Servicios
             ' A Timeout of -1 means an infinite wait on an ASMX proxy, so this call blocks until
             ' the service answers or the connection drops.
             Dim objServCFDI As New tcCFDI1.ServCFDI() With {.Timeout = -1}
-            Dim XMLBase64 As String = objServCFDI.Cancelaciones(CuentaNIP, PasswordNIP, globales.ArchivoBytes(ArchivoXMLTimbrado))
+            Dim XMLBase64 As Byte() = objServCFDI.Cancelaciones(CuentaNIP, PasswordNIP, globales.ArchivoBytes(ArchivoXMLTimbrado))
             ' The service reply is handed straight to CrearArchivo to produce the acknowledgement
             ' file.
             globales.CrearArchivo(XMLBase64, AcuseReciboXML)

@@ -9,9 +9,9 @@ Imports System.Security.Cryptography
 Imports System.Text.RegularExpressions
 Imports evvizo.QR
 Imports evvizo.QR.Codec
-Imports evvizo.crypto.Security
-Imports evvizo.crypto.OpenSsl
-Imports evvizo.crypto.Crypto
+Imports Org.BouncyCastle.Security
+Imports Org.BouncyCastle.OpenSsl
+Imports Org.BouncyCastle.Crypto
 Imports System.Drawing.Imaging
 Imports System.Drawing
 
@@ -615,7 +615,7 @@ Module globales
 
     Public Function VerificarSello(Certificado As String, Sello As String, Cadena As String) As Boolean
 
-        Dim publicKey As AsymmetricKeyParameter = New evvizo.crypto.X509.X509CertificateParser().ReadCertificate(Convert.FromBase64String(Certificado)).GetPublicKey()
+        Dim publicKey As AsymmetricKeyParameter = New Org.BouncyCastle.X509.X509CertificateParser().ReadCertificate(Convert.FromBase64String(Certificado)).GetPublicKey()
         Dim u8Encoding As System.Text.UTF8Encoding = New System.Text.UTF8Encoding()
 
         ' Recuperar Firma
