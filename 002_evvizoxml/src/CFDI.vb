@@ -1069,6 +1069,68 @@ Public Class CFDI
 
                             Node_Complemento.AppendChild(Node_Cls)
                         End With
+
+                    Case 3  'COMPLEMENTO INE
+
+                        With CType(Complementos.Value(), evvizo.xml.CFDI.Complementos.INE)
+                            Node_Cls = fileXML.CreateElement("ine", "INE", "http://www.sat.gob.mx/ine")
+
+                            Dim at_xmlns_ine As XmlAttribute = fileXML.CreateAttribute("xmlns:ine")
+                            at_xmlns_ine.Value = "http://www.sat.gob.mx/ine"
+                            Node_Cls.Attributes.Append(at_xmlns_ine)
+
+                            Dim at_version_ine As XmlAttribute = fileXML.CreateAttribute("Version")
+                            at_version_ine.Value = .Version
+                            Node_Cls.Attributes.Append(at_version_ine)
+
+                            Dim at_tipoProceso As XmlAttribute = fileXML.CreateAttribute("TipoProceso")
+                            at_tipoProceso.Value = .TipoProceso
+                            Node_Cls.Attributes.Append(at_tipoProceso)
+
+                            If .TipoComite.Length > 0 Then
+                                Dim at_tipoComite As XmlAttribute = fileXML.CreateAttribute("TipoComite")
+                                at_tipoComite.Value = .TipoComite
+                                Node_Cls.Attributes.Append(at_tipoComite)
+                            End If
+
+                            If .IdContabilidad > -1 Then
+                                Dim at_idContabilidad As XmlAttribute = fileXML.CreateAttribute("IdContabilidad")
+                                at_idContabilidad.Value = .IdContabilidad
+                                Node_Cls.Attributes.Append(at_idContabilidad)
+                            End If
+
+                            ' Starts at 1 because slot 0 of the INE entity array, and of each
+                            ' entity's contabilidad array, is empty.
+                            For ientidad = 1 To .Count() - 1
+                                With .Value()(ientidad)
+                                    Node_Tertiary = fileXML.CreateElement("ine", "Entidad", "http://www.sat.gob.mx/ine")
+
+                                    Dim at_claveEntidad As XmlAttribute = fileXML.CreateAttribute("ClaveEntidad")
+                                    at_claveEntidad.Value = .ClaveEntidad
+                                    Node_Tertiary.Attributes.Append(at_claveEntidad)
+
+                                    If .TipoAmbito.Length > 0 Then
+                                        Dim at_ambito As XmlAttribute = fileXML.CreateAttribute("Ambito")
+                                        at_ambito.Value = .TipoAmbito
+                                        Node_Tertiary.Attributes.Append(at_ambito)
+                                    End If
+
+                                    For icontabilidad = 1 To .Count() - 1
+                                        Dim Node_Contabilidad As XmlElement = fileXML.CreateElement("ine", "Contabilidad", "http://www.sat.gob.mx/ine")
+
+                                        Dim at_idContabilidadEnt As XmlAttribute = fileXML.CreateAttribute("IdContabilidad")
+                                        at_idContabilidadEnt.Value = .Value()(icontabilidad)
+                                        Node_Contabilidad.Attributes.Append(at_idContabilidadEnt)
+
+                                        Node_Tertiary.AppendChild(Node_Contabilidad)
+                                    Next
+
+                                    Node_Cls.AppendChild(Node_Tertiary)
+                                End With
+                            Next
+
+                            Node_Complemento.AppendChild(Node_Cls)
+                        End With
                 End Select
 
                 ' Complemento is the last child of the root.

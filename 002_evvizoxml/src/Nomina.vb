@@ -2281,7 +2281,7 @@ Public Class Nomina
             ' private key and password, and the result fills the empty Sello placeholder. If
             ' this runs before the first Save, or an attribute changes after it, the seal
             ' covers a different document than the one finally written.
-            docXML.DocumentElement.Attributes.Item("Sello").Value = FuncSello(CrearCadenaXSLT(ArchivoXML, Online), LlavePrivada, Password)
+            docXML.DocumentElement.Attributes("Sello").Value = FuncSello(CrearCadenaXSLT(ArchivoXML, Online), LlavePrivada, Password)
 
             ' The second save rewrites the whole file with the seal in place. If anything
             ' fails between the two saves, the file on disk keeps an empty Sello.
