@@ -1,4 +1,9 @@
 Imports System.IO
+Imports System.Text
+Imports System.Xml
+Imports System.Xml.Xsl
+Imports Org.BouncyCastle.Security
+Imports Org.BouncyCastle.X509
 Imports Xunit
 
 ' La licencia y la cultura del hilo son estado global del SDK: las pruebas corren una a una.
@@ -11,6 +16,8 @@ Imports Xunit
 Module Datos
     Public Const Password As String = "12345678a"
     Public ReadOnly Carpeta As String = CopiarDatos()
+    Public ReadOnly Xsd As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "xsd") & "/"
+    Public ReadOnly Fecha As New Date(2026, 12, 15, 10, 0, 0)
 
     Private Function CopiarDatos() As String
         Dim destino As String = Path.Combine(Path.GetTempPath().ToLower(), "evvizo-" & Guid.NewGuid().ToString("n")) & "/"
@@ -19,6 +26,31 @@ Module Datos
             File.Copy(archivo, destino & Path.GetFileName(archivo).ToLower())
         Next
         Return destino
+    End Function
+
+    ''' <summary>Cadena original del archivo según el XSLT que se entrega con la biblioteca.</summary>
+    Public Function Cadena(archivo As String) As String
+        Dim xslt As New XslCompiledTransform
+        xslt.Load(Xsd & "cadorig33.xslt")
+        Dim salida As New StringWriter
+        xslt.Transform(archivo, Nothing, salida)
+        Return salida.ToString()
+    End Function
+
+    ''' <summary>Verifica el Sello del Comprobante contra su cadena original y su Certificado.</summary>
+    Public Function SelloValido(archivo As String) As Boolean
+        Dim raiz As XmlElement = CargarXml(archivo).DocumentElement
+        Dim verificador = SignerUtilities.GetSigner("SHA256WithRSAEncryption")
+        verificador.Init(False, New X509CertificateParser().ReadCertificate(Convert.FromBase64String(raiz.GetAttribute("Certificado"))).GetPublicKey())
+        Dim datos As Byte() = Encoding.UTF8.GetBytes(Cadena(archivo))
+        verificador.BlockUpdate(datos, 0, datos.Length)
+        Return verificador.VerifySignature(Convert.FromBase64String(raiz.GetAttribute("Sello")))
+    End Function
+
+    Public Function CargarXml(archivo As String) As XmlDocument
+        Dim documento As New XmlDocument
+        documento.Load(archivo)
+        Return documento
     End Function
 
     Public Sub ConLicencia(tipo As String, rfc As String, accion As Action)

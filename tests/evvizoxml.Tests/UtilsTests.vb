@@ -58,4 +58,25 @@ Public Class UtilsTests
                                                  Assert.Equal("Error (Utilidades): La ruta del archivo QR no existe", ex.Message)
                                              End Sub)
     End Sub
+
+    <Fact>
+    Public Sub CrearQRDeUnTimbradoDaLaUrlDeVerificacion()
+        Dim leido As String = Nothing
+        ConLicencia("P", "XAXX010101000", Sub()
+                                                 u.CrearQR(Carpeta & "timbrado.xml", Carpeta & "timbrado.png")
+                                                 leido = u.LeerQR(Carpeta & "timbrado.png")
+                                             End Sub)
+        Assert.Equal("https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx?id=6F1A2B3C-4D5E-4F60-8A9B-0C1D2E3F4A5B" &
+                     "&re=XAXX010101000&rr=XEXX010101000&tt=0000000116.000000&fe=REVGR0g=", leido)
+    End Sub
+
+    <Fact>
+    Public Sub ValidarCertificados()
+        ConLicencia("P", "XAXX010101000", Sub()
+                                                 Assert.Equal(Utils.opResCertificados.CSD, u.ValidarCertificados(Carpeta & "csd.cer", Carpeta & "csd.key", Password, "XAXX010101000"))
+                                                 Assert.Equal(Utils.opResCertificados.FIEL, u.ValidarCertificados(Carpeta & "fiel.cer", Carpeta & "fiel.key", Password, "XAXX010101000"))
+                                                 Dim ex = Assert.Throws(Of ArgumentException)(Function() u.ValidarCertificados(Carpeta & "csd.cer", Carpeta & "csd.key", "otra", "XAXX010101000"))
+                                                 Assert.Equal("Error (Utilidades): La contraseña de la Llave privada es incorrecta. Verifique su escritura", ex.Message)
+                                             End Sub)
+    End Sub
 End Class
