@@ -11,20 +11,6 @@ Public Class CFDITests
         utilerias.DirectorioXSD = Xsd
     End Sub
 
-    Private Function Factura(nombre As String, total As Double, Optional complementos As CFDI.Complementos = Nothing, _
-                             Optional iedu As CFDI.Conceptos.InstitucionEducativa = Nothing, Optional rfcEmisor As String = "XAXX010101000", _
-                             Optional subTotal As Double = 100) As String
-        Dim impuestos As New Impuestos
-        impuestos.AgregarTraslado(Impuestos.opImpuestosTraslado.IVA, 100, Impuestos.opImpuestosTipoFactor.Tasa, 0.16, 16)
-        Dim conceptos As New CFDI.Conceptos
-        conceptos.AgregarConcepto("84111506", 1, "E48", "Servicio", 100, 100, Nodo_Impuestos:=impuestos, Nodo_InstitucionEducativa:=iedu)
-        Dim archivo As String = Carpeta & nombre
-        Call New CFDI().CrearXML(archivo, Carpeta & "csd.cer", Carpeta & "csd.key", Password,
-                                 New CFDI.Comprobante(Fecha, subTotal, total, "MXN", "01", CFDI.Comprobante.opTipoDeComprobante.Ingreso, "06600"),
-                                 New CFDI.Emisor(rfcEmisor, "601"), New CFDI.Receptor("XAXX010101000", "G03"), conceptos, Complementos:=complementos)
-        Return archivo
-    End Function
-
     <Fact>
     Public Sub CrearXMLIngresoSelladoYValidado()
         Dim impuestos As New Impuestos

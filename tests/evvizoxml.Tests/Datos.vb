@@ -5,6 +5,8 @@ Imports System.Xml.Xsl
 Imports Org.BouncyCastle.Security
 Imports Org.BouncyCastle.X509
 Imports Xunit
+Imports evvizo.xml
+Imports Impuestos = evvizo.xml.CFDI.Conceptos.Impuestos
 
 ' La licencia y la cultura del hilo son estado global del SDK: las pruebas corren una a una.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
@@ -51,6 +53,23 @@ Module Datos
         Dim documento As New XmlDocument
         documento.Load(archivo)
         Return documento
+    End Function
+
+    ''' <summary>Crea con CFDI.CrearXML un CFDI de ingreso sellado: un concepto de 100 con IVA de 16.</summary>
+    Public Function Factura(nombre As String, total As Double, Optional complementos As CFDI.Complementos = Nothing, _
+                             Optional iedu As CFDI.Conceptos.InstitucionEducativa = Nothing, Optional rfcEmisor As String = "XAXX010101000", _
+                             Optional subTotal As Double = 100) As String
+        Dim utilerias As New Utils
+        utilerias.DirectorioXSD = Xsd
+        Dim impuestos As New Impuestos
+        impuestos.AgregarTraslado(Impuestos.opImpuestosTraslado.IVA, 100, Impuestos.opImpuestosTipoFactor.Tasa, 0.16, 16)
+        Dim conceptos As New CFDI.Conceptos
+        conceptos.AgregarConcepto("84111506", 1, "E48", "Servicio", 100, 100, Nodo_Impuestos:=impuestos, Nodo_InstitucionEducativa:=iedu)
+        Dim archivo As String = Carpeta & nombre
+        Call New CFDI().CrearXML(archivo, Carpeta & "csd.cer", Carpeta & "csd.key", Password,
+                                 New CFDI.Comprobante(Fecha, subTotal, total, "MXN", "01", CFDI.Comprobante.opTipoDeComprobante.Ingreso, "06600"),
+                                 New CFDI.Emisor(rfcEmisor, "601"), New CFDI.Receptor("XAXX010101000", "G03"), conceptos, Complementos:=complementos)
+        Return archivo
     End Function
 
     Public Sub ConLicencia(tipo As String, rfc As String, accion As Action)
