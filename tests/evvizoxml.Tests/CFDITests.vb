@@ -6,11 +6,6 @@ Imports Impuestos = evvizo.xml.CFDI.Conceptos.Impuestos
 Public Class CFDITests
     Private Const UUIDRelacionado As String = "6F1A2B3C-4D5E-4F60-8A9B-0C1D2E3F4A5B"
 
-    Public Sub New()
-        Dim utilerias As New Utils
-        utilerias.DirectorioXSD = Xsd
-    End Sub
-
     <Fact>
     Public Sub CrearXMLIngresoSelladoYValidado()
         Dim impuestos As New Impuestos

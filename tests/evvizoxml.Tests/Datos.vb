@@ -17,11 +17,14 @@ Imports Impuestos = evvizo.xml.CFDI.Conceptos.Impuestos
 ''' </summary>
 Module Datos
     Public Const Password As String = "12345678a"
-    Public ReadOnly Carpeta As String = CopiarDatos()
     Public ReadOnly Xsd As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "xsd") & "/"
+    Public ReadOnly Carpeta As String = PrepararDatos()
     Public ReadOnly Fecha As New Date(2026, 12, 15, 10, 0, 0)
 
-    Private Function CopiarDatos() As String
+    ''' <summary>Copia los datos de prueba y apunta Utils.DirectorioXSD al xsd/ que se entrega.</summary>
+    Private Function PrepararDatos() As String
+        Dim utilerias As New Utils
+        utilerias.DirectorioXSD = Xsd
         Dim destino As String = Path.Combine(Path.GetTempPath().ToLower(), "evvizo-" & Guid.NewGuid().ToString("n")) & "/"
         Directory.CreateDirectory(destino)
         For Each archivo As String In Directory.GetFiles(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data"))
@@ -59,8 +62,6 @@ Module Datos
     Public Function Factura(nombre As String, total As Double, Optional complementos As CFDI.Complementos = Nothing, _
                              Optional iedu As CFDI.Conceptos.InstitucionEducativa = Nothing, Optional rfcEmisor As String = "XAXX010101000", _
                              Optional subTotal As Double = 100) As String
-        Dim utilerias As New Utils
-        utilerias.DirectorioXSD = Xsd
         Dim impuestos As New Impuestos
         impuestos.AgregarTraslado(Impuestos.opImpuestosTraslado.IVA, 100, Impuestos.opImpuestosTipoFactor.Tasa, 0.16, 16)
         Dim conceptos As New CFDI.Conceptos

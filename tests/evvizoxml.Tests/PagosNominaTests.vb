@@ -4,11 +4,6 @@ Imports evvizo.xml
 Public Class PagosNominaTests
     Private Const UUIDPagado As String = "6F1A2B3C-4D5E-4F60-8A9B-0C1D2E3F4A5B"
 
-    Public Sub New()
-        Dim utilerias As New Utils
-        utilerias.DirectorioXSD = Xsd
-    End Sub
-
     Private Function Pago(nombre As String, Optional impSaldoInsoluto As Double = 0) As String
         Dim documentos As New Pagos.Complemento.DoctoRelacionado
         documentos.AgregarDoctoRelacionado(UUIDPagado, "MXN", "PPD", NumParcialidad:=1, ImpSaldoAnt:=1000, ImpPagado:=400, ImpSaldoInsoluto:=impSaldoInsoluto)
