@@ -31,7 +31,7 @@ Namespace evvizo.QR.Codec
             Dim pistas As New Dictionary(Of EncodeHintType, Object)
             pistas(EncodeHintType.QR_VERSION) = QRCodeVersion
 
-            ' El nivel de ZXing se toma por el nombre del nivel pedido (L, M, Q ó H).
+            ' Se usa el nivel de ZXing que lleva el mismo nombre que el nivel pedido.
             Dim nivel As ErrorCorrectionLevel = CType(GetType(ErrorCorrectionLevel).GetField(QRCodeErrorCorrect.ToString()).GetValue(Nothing), ErrorCorrectionLevel)
             Dim matriz As ByteMatrix = Encoder.encode(content, nivel, pistas).Matrix
 
