@@ -209,9 +209,11 @@ Public Class CFDI
             at_sello.Value = ""
             Node_Comprobante.Attributes.Append(at_sello)
 
-            Dim at_formaPago As XmlAttribute = fileXML.CreateAttribute("FormaPago")
-            at_formaPago.Value = Comprobante.FormaPago
-            Node_Comprobante.Attributes.Append(at_formaPago)
+            If Comprobante.FormaPago.Length > 0 Then
+                Dim at_formaPago As XmlAttribute = fileXML.CreateAttribute("FormaPago")
+                at_formaPago.Value = Comprobante.FormaPago
+                Node_Comprobante.Attributes.Append(at_formaPago)
+            End If
 
             Dim at_noCertificado As XmlAttribute = fileXML.CreateAttribute("NoCertificado")
             ' The certificate number and body come from the caller's original path string.
@@ -2207,7 +2209,7 @@ Public Class CFDI
                 vCondicionesDePago = CondicionesDePago.Trim()
             End If
 
-            If FormaPago.Trim().Length = 0 Then
+            If FormaPago.Trim().Length = 0 And TipoDeComprobante <> opTipoDeComprobante.Traslado Then
                 Throw New System.ArgumentException("Error (Comprobante): El campo FormaPago no cumple con el requisito")
             End If
 

@@ -33,6 +33,21 @@ Public Class CFDITests
     End Sub
 
     <Fact>
+    Public Sub CrearXMLTrasladoSinFormaPago()
+        Dim conceptos As New CFDI.Conceptos
+        conceptos.AgregarConcepto("78101800", 1, "E48", "Traslado de mercancía", 0, 0)
+        conceptos.AgregarConcepto("78101800", 2, "H87", "Caja", 0, 0)
+        Dim archivo As String = Carpeta & "traslado.xml"
+
+        Assert.True(New CFDI().CrearXML(archivo, Carpeta & "csd.cer", Carpeta & "csd.key", Password,
+                                        New CFDI.Comprobante(Fecha, 0, 0, "XXX", "", CFDI.Comprobante.opTipoDeComprobante.Traslado, "44100"),
+                                        New CFDI.Emisor("XAXX010101000", "601"), New CFDI.Receptor("XAXX010101000", "P01"), conceptos))
+
+        Assert.False(CargarXml(archivo).DocumentElement.HasAttribute("FormaPago"))
+        Assert.True(SelloValido(archivo))
+    End Sub
+
+    <Fact>
     Public Sub ComplementoDonatarias()
         Dim complementos As New CFDI.Complementos
         complementos.AgregarComplemento(New CFDI.Complementos.Donatarias("01", New Date(2020, 1, 1), "Leyenda"))
