@@ -25,11 +25,10 @@ Public Class ComplINE11
                 ' flag is True. This pattern repeats for every optional value below.
                 .AmbitoSpecified = False
             Else
-                .AmbitoSpecified = True
-                ' Matching is case-insensitive. Any other non-empty text leaves .Ambito at its
-                ' existing value while the attribute is still emitted.
-                If (UCase(Ambito) = "LOCAL") Or (UCase(Ambito) = "L") Then .Ambito = INEEntidadAmbito.Local
-                If (UCase(Ambito) = "FEDERAL") Or (UCase(Ambito) = "F") Then .Ambito = INEEntidadAmbito.Federal
+                ' Matching is case-insensitive. Any other non-empty text leaves the flag False, so
+                ' no attribute is emitted.
+                If (UCase(Ambito) = "LOCAL") Or (UCase(Ambito) = "L") Then .Ambito = INEEntidadAmbito.Local : .AmbitoSpecified = True
+                If (UCase(Ambito) = "FEDERAL") Or (UCase(Ambito) = "F") Then .Ambito = INEEntidadAmbito.Federal : .AmbitoSpecified = True
             End If
             ' A ParamArray called with no IDs gives an empty array, not Nothing, so Contabilidad
             ' is then set to an empty array.
@@ -362,11 +361,12 @@ Public Class ComplCOMEXT11
                 .ValorUnitarioAduanaSpecified = True
             End If
             .ValorDolares = ValorDolares
-            ' Snapshots every description added so far on this instance. The list is never reset
-            ' here, so descriptions must be added before the good that carries them.
+            ' Attaches every description added since the last good, then the list is reset. Each
+            ' good's descriptions must therefore be added just before this call.
             .DescripcionesEspecificas = COMEXT_MercDescrip.ToArray
         End With
         COMEXT_Mercancias.Add(Mer)
+        COMEXT_MercDescrip = New List(Of ComercioExteriorMercanciaDescripcionesEspecificas)
     End Sub
 
     Function COMEXT_CreaXML(MotivoTraslado As String, TipoOperacion As String, ClaveDePedimento As String, CertificadoOrigen As String, NumCertificadoOrigen As String, NumeroExortadorConfiable As String, Incoterm As String, Subdivision As String, Observaciones As String, TipoCambioUSD As String, TotalUSD As String, RutaXML As String) As String

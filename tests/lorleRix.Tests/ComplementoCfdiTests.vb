@@ -87,6 +87,8 @@ Public Class ComplementoCfdiTests
         ce.COMEXT_AgregaDestinatario("222", "Destinatario Dos")
         ce.COMEXT_AgregaMercDescrip("Marca", "Modelo", "Sub", "S1")
         ce.COMEXT_AgregaMercancia("A1", "8471300100", "2", "06", "50.00", "100.00")
+        ce.COMEXT_AgregaMercDescrip("Marca", "Modelo", "Sub", "S2")
+        ce.COMEXT_AgregaMercancia("A2", "8471300100", "1", "06", "80.00", "80.00")
         Dim ns As XNamespace = "http://www.sat.gob.mx/ComercioExterior11"
         Dim r = Raiz(ce.COMEXT_CreaXML("", "2", "A1", "0", "", "", "FOB", "0", "", "18.50", "100.00", Ruta("cce.xml")), ns.NamespaceName, "ComercioExterior")
 
@@ -100,6 +102,8 @@ Public Class ComplementoCfdiTests
         Dim mercancia = r.Element(ns + "Mercancias").Element(ns + "Mercancia")
         Assert.Equal({"A1", "2", "50.00", "100.00"}, {mercancia.@NoIdentificacion, mercancia.@CantidadAduana, mercancia.@ValorUnitarioAduana, mercancia.@ValorDolares})
         Assert.Equal("S1", mercancia.Element(ns + "DescripcionesEspecificas").@NumeroSerie)
+        Dim segunda = r.Element(ns + "Mercancias").Elements(ns + "Mercancia").ElementAt(1)
+        Assert.Equal({"S2"}, segunda.Elements(ns + "DescripcionesEspecificas").Select(Function(d) d.@NumeroSerie))
     End Sub
 
     <Fact>
