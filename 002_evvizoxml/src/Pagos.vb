@@ -118,13 +118,13 @@ Public Class Pagos
 			' AgregarDoctoRelacionado when it is omitted falls through to the error below.
 			' When ImpPagado is given, the balance must equal ImpSaldoAnt minus ImpPagado at
 			' two decimals: ImpSaldoAnt 1000.00 and ImpPagado 400.00 require ImpSaldoInsoluto
-			' 600.00, and 600.01 is rejected. When ImpPagado is 0 (omitted), the balance must
-			' equal Monto instead.
+			' 600.00, and 600.01 is rejected. When ImpPagado is 0 (omitted), the document is paid
+			' with the whole Monto, so the balance must equal ImpSaldoAnt minus Monto.
 			If Math.Round(fila.ImpSaldoInsoluto, 2) >= 0 Then
 				If Math.Round(fila.ImpPagado, 2) <= 0 Then
 					' The pair of "<" and ">" tests is an inequality test on the two-decimal
 					' rounded values, so any difference of one cent or more fails.
-					If Math.Round(fila.ImpSaldoInsoluto, 2) < Math.Round(com.Monto, 2) Or Math.Round(fila.ImpSaldoInsoluto, 2) > Math.Round(com.Monto, 2) Then Throw New ArgumentException("Error (Validación): El campo ImpSaldoInsoluto debe ser igual 'Monto' cuando el campo 'ImpPagado' no existe (Fila - " & i & ")")
+					If Math.Round(fila.ImpSaldoInsoluto, 2) < Math.Round(fila.ImpSaldoAnt - com.Monto, 2) Or Math.Round(fila.ImpSaldoInsoluto, 2) > Math.Round(fila.ImpSaldoAnt - com.Monto, 2) Then Throw New ArgumentException("Error (Validación): El campo ImpSaldoInsoluto debe ser igual 'ImpSaldoAnt' menos 'Monto' cuando el campo 'ImpPagado' no existe (Fila - " & i & ")")
 				Else
 					If Math.Round(fila.ImpSaldoInsoluto, 2) < Math.Round(fila.ImpSaldoAnt - fila.ImpPagado, 2) Or Math.Round(fila.ImpSaldoInsoluto, 2) > Math.Round(fila.ImpSaldoAnt - fila.ImpPagado, 2) Then Throw New ArgumentException("Error (Validación): El campo ImpSaldoInsoluto debe ser igual 'ImpSaldoAnt' menos 'ImpPagado' cuando el campo 'ImpPagado' existe (Fila - " & i & ")")
 				End If
