@@ -224,7 +224,7 @@ Public Class Nomina
 
             ' The catalog check sees the three-decimal text, so the range test applies to the
             ' rounded value, not to the raw argument.
-            If Not catCFDI_String(FormatNumber(NumDiasPagados, 3), globales.opCATCFDI_String.NumDiasPagados) Then
+            If Not catCFDI_String(FormatNumber(NumDiasPagados, 3, , , TriState.False), globales.opCATCFDI_String.NumDiasPagados) Then
                 Throw New System.ArgumentException("Error (Nomina): El campo NumDiasPagados solo comprende entre 0.001 y 5490.000")
             Else
                 ' FormatNumber here runs under the culture the calling thread has when the
@@ -1705,7 +1705,7 @@ Public Class Nomina
             elemNomina.Attributes.Append(xAttFechaFinalNomina)
 
             Dim xAttDiasPagadosNomina = docXML.CreateAttribute("NumDiasPagados")
-            xAttDiasPagadosNomina.Value = FormatNumber(Nomina.NumDiasPagados, 3)
+            xAttDiasPagadosNomina.Value = FormatNumber(Nomina.NumDiasPagados, 3, , , TriState.False)
             elemNomina.Attributes.Append(xAttDiasPagadosNomina)
 
             ' Each complemento total is written only when declared (> -1), so a declared 0 is
@@ -2782,9 +2782,8 @@ Public Class Nomina
                         Case "014"
 
                             ' A TipoPercepcion "014" line requires an Incapacidades node with
-                            ' lines. The whole Percepciones node (TotalExento + TotalGravado,
-                            ' not this line alone) must equal the sum of ImporteMonetario. The
-                            ' test repeats for each "014" line.
+                            ' lines. This line's ImporteExento + ImporteGravado must equal the
+                            ' sum of ImporteMonetario. The test repeats for each "014" line.
                             If n.ExisteIncapacidades Then
                                 If n.ValorIncapacidades.Count > 1 Then
                                     Dim SumaIncapacidadPorcentaje As Double = CDbl(0)
@@ -2793,9 +2792,9 @@ Public Class Nomina
                                         SumaIncapacidadPorcentaje = SumaIncapacidadPorcentaje + objIncapacidades.ImporteMonetario
                                     Next
 
-                                    If Round(n.ValorPercepciones.TotalExtento + n.ValorPercepciones.TotalGravado, 2) > Round(SumaIncapacidadPorcentaje, 2) _
-                                        Or Round(n.ValorPercepciones.TotalExtento + n.ValorPercepciones.TotalGravado, 2) < Round(SumaIncapacidadPorcentaje, 2) Then
-                                        Throw New System.ArgumentException("Error (Nomina - Verificación): Los campos TotalExento y TotalGravado del nodo Nomina.Percepciones debe ser igual a la suma del ImporteMonetario de las líneas de Incapacidades")
+                                    If Round(objPercepcion.ImporteExento + objPercepcion.ImporteGravado, 2) > Round(SumaIncapacidadPorcentaje, 2) _
+                                        Or Round(objPercepcion.ImporteExento + objPercepcion.ImporteGravado, 2) < Round(SumaIncapacidadPorcentaje, 2) Then
+                                        Throw New System.ArgumentException("Error (Nomina - Verificación): Los campos ImporteExento e ImporteGravado de la percepción '014' del nodo Nomina.Percepciones debe ser igual a la suma del ImporteMonetario de las líneas de Incapacidades")
                                     End If
 
                                     ' This records that a "014" line was matched against
@@ -3105,7 +3104,7 @@ Public Class Nomina
                                 Throw New System.ArgumentException("Error (Nomina - Verificación): El nodo SubsidioAlEmpleo debe existir cuando existe un TipoOtro pago igual a '002'")
                             End If
 
-                            If Not Round(objOtrosPagos.Value.SubsidioCausado) >= Round(objOtrosPagos.Importe, 2) Then
+                            If Not Round(objOtrosPagos.Value.SubsidioCausado, 2) >= Round(objOtrosPagos.Importe, 2) Then
                                 Throw New System.ArgumentException("Error (Nomina - Verificación): El campo SubsidioCausado del nodo Nomina.Deducciones.Deduccion.SubsidioAlEmpleo debe ser mayor ó igual al Importe del nodo OtroPago")
                             End If
 
