@@ -251,8 +251,8 @@ Public Class CFDI
 
             If Comprobante.TipoCambio > -1 Then
                 Dim at_tipodecambio As XmlAttribute = fileXML.CreateAttribute("TipoCambio")
-                ' Written with 2 decimals: a rate of 18.756321 appears as "18.76".
-                at_tipodecambio.Value = FormatNumber(Comprobante.TipoCambio, 2, , , TriState.False)
+                ' Written with the 6 decimals the constructor allows: 18.756321 stays "18.756321".
+                at_tipodecambio.Value = FormatNumber(Comprobante.TipoCambio, 6, , , TriState.False)
                 Node_Comprobante.Attributes.Append(at_tipodecambio)
             End If
 
@@ -817,9 +817,9 @@ Public Class CFDI
                                         'Lo anexa al padre
                                         Node_Trasladados.AppendChild(Node_Traslado)
 
-                                        'Establece la sumatoria a cero para procesar un nuevo valor a acumular
-                                        subtotal_tr = 0
                                     End If
+                                    'Establece la sumatoria a cero para procesar un nuevo valor a acumular
+                                    subtotal_tr = 0
 
                                     'El impuesto es igual al de la referencia almacenada
                                     'Verifica que el factor actual sea diferente al de la referencia almacenada
@@ -851,9 +851,9 @@ Public Class CFDI
                                             'Lo anexa al padre
                                             Node_Trasladados.AppendChild(Node_Traslado)
 
-                                            'Establece la sumatoria a cero para procesar un nuevo valor a acumular
-                                            subtotal_tr = 0
                                         End If
+                                        'Establece la sumatoria a cero para procesar un nuevo valor a acumular
+                                        subtotal_tr = 0
 
                                         'El impuesto y el factor son iguales a la referencia almacenada
                                         'Verifica que la tasa actual sea diferente al de la referencia almacenada
@@ -885,9 +885,9 @@ Public Class CFDI
                                                 'Lo anexa al padre
                                                 Node_Trasladados.AppendChild(Node_Traslado)
 
-                                                'Establece la sumatoria a cero para procesar un nuevo valor a acumular
-                                                subtotal_tr = 0
                                             End If
+                                            'Establece la sumatoria a cero para procesar un nuevo valor a acumular
+                                            subtotal_tr = 0
                                         End If
                                     End If
                                 End If
@@ -1314,10 +1314,10 @@ Public Class CFDI
                 End If
 
                 '  Verificación Importe / ValorUnitario-Cantidad
-                If Math.Round(.Cantidad * .ValorUnitario, 2) > Math.Round(((.Cantidad + Math.Pow(10, -6) / 2 - Math.Pow(10, -12)) * (.ValorUnitario + Math.Pow(10, -6) / 2 - Math.Pow(10, -12))), 2) Then
+                If Math.Round(.Importe, 2) > Math.Round(((.Cantidad + Math.Pow(10, -6) / 2 - Math.Pow(10, -12)) * (.ValorUnitario + Math.Pow(10, -6) / 2 - Math.Pow(10, -12))), 2) Then
                     Throw New System.ArgumentException("Error (Validación): El campo Importe del nodo Concepto supera el limite superior con el calculo 'Cantidad x ValorUnitario' (Fila: " + CStr(itemConcepto + 1) + ")")
 
-                ElseIf Math.Round(.Cantidad * .ValorUnitario, 2) < Math.Round(((.Cantidad - Math.Pow(10, -6) / 2) * (.ValorUnitario - Math.Pow(10, -6) / 2)), 2) Then
+                ElseIf Math.Round(.Importe, 2) < Math.Round(((.Cantidad - Math.Pow(10, -6) / 2) * (.ValorUnitario - Math.Pow(10, -6) / 2)), 2) Then
                     Throw New System.ArgumentException("Error (Validación): El campo Importe del nodo Concepto supera el limite inferior con el calculo 'Cantidad x ValorUnitario' (Fila: " + CStr(itemConcepto + 1) + ")")
 
                 End If
