@@ -213,11 +213,13 @@ Module globales
         enc.QRCodeScale = Convert.ToInt16("4")
         enc.QRCodeVersion = Convert.ToInt16("8")
         enc.QRCodeErrorCorrect = QRCodeEncoder.ERROR_CORRECTION.L
-        enc.Encode(value).Save(ms, ImageFormat.Jpeg)
+        Using imagen As Bitmap = enc.Encode(value)
+            imagen.Save(ms, ImageFormat.Jpeg)
+        End Using
 
         ms.Close()
 
-        Return ms.GetBuffer()
+        Return ms.ToArray()
 
     End Function
 
@@ -462,11 +464,12 @@ Module globales
 
     Public Function FuncionLeerQR(ruta As String) As String
 
-        Dim imageFile As Image = New Bitmap(ruta)
-        Dim decoder As New QR.Codec.QRCodeDecoder
-        Dim imagen As New Codec.Data.QRCodeBitmapImage(New Bitmap(imageFile))
+        Using imageFile As Image = New Bitmap(ruta), copia As New Bitmap(imageFile)
+            Dim decoder As New QR.Codec.QRCodeDecoder
+            Dim imagen As New Codec.Data.QRCodeBitmapImage(copia)
 
-        Return decoder.decode(imagen)
+            Return decoder.decode(imagen)
+        End Using
 
     End Function
 
@@ -531,7 +534,7 @@ Module globales
     End Function
 
     Public Function IsCURP(CURP) As Boolean
-        Dim Patron As String = "[A-Z][AEIOUX][A-Z]{2}[0-9]{2}(0[1-9]|1[012])(0[1-9]|[12][0-9]|3[01])[MH]([ABCMTZ]S|[BCJMOT]C|[CNPST]L|[GNQ]T|[GQS]R|C[MH]|[MY]N|[DH]G|NE|VZ|DF|SP)[BCDFGHJ-NP-TV-Z]{3}[0-9A-Z][0-9]"
+        Dim Patron As String = "^[A-Z][AEIOUX][A-Z]{2}[0-9]{2}(0[1-9]|1[012])(0[1-9]|[12][0-9]|3[01])[MH]([ABCMTZ]S|[BCJMOT]C|[CNPST]L|[GNQ]T|[GQS]R|C[MH]|[MY]N|[DH]G|NE|VZ|DF|SP)[BCDFGHJ-NP-TV-Z]{3}[0-9A-Z][0-9]$"
         Return Regex.IsMatch(CURP, Patron)
     End Function
 
@@ -673,6 +676,8 @@ Module globales
                 Patron = "[A-Z0-9_]{10,50}"
             Case Is = opCATCFDI_String.RFC_PM
                 Patron = "[A-Z&Ñ]{3}[0-9]{2}(0[1-9]|1[012])(0[1-9]|[12][0-9]|3[01])[A-Z0-9]{2}[0-9A]"
+            Case Is = opCATCFDI_String.TipoCadPago
+                Patron = "01"
             Case Is = opCATCFDI_String.IdDocumento
                 Patron = "([a-f0-9A-F]{8}-[a-f0-9A-F]{4}-[a-f0-9A-F]{4}-[a-f0-9A-F]{4}-[a-f0-9A-F]{12})|([0-9]{3}-[0-9]{2}-[0-9]{9})"
             Case Is = opCATCFDI_String.SerieP
@@ -721,7 +726,15 @@ Module globales
                 Patron = "[^|]{1,40}"
         End Select
 
-        Return Regex.IsMatch(Texto, Patron)
+        Select Case Tipo
+            Case opCATCFDI_String.Serie, opCATCFDI_String.Folio, opCATCFDI_String.CondicionesDePago, opCATCFDI_String.Nombre, opCATCFDI_String.NoIdentificacion, opCATCFDI_String.Unidad, opCATCFDI_String.Descripcion
+                ' Free text: the list above lacks characters such as "." and "/" that valid names
+                ' carry ("S.A. de C.V."), so these only need to contain an allowed character.
+                Return Regex.IsMatch(Texto, Patron)
+        End Select
+
+        ' Every other value must match as a whole, so extra characters or length are refused.
+        Return Regex.IsMatch(Texto, "^(?:" & Patron & ")$")
 
     End Function
 
@@ -771,9 +784,12 @@ Module globales
         errores = ""
         Dim reader As System.Xml.XmlReader = System.Xml.XmlReader.Create(ArchivoXML, settings)
 
-        While reader.Read
-        End While
-        reader.Close()
+        Try
+            While reader.Read
+            End While
+        Finally
+            reader.Close()
+        End Try
         reader = Nothing
 
         If errores.Length > 0 Then
