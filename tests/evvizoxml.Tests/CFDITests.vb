@@ -94,11 +94,21 @@ Public Class CFDITests
     End Sub
 
     <Fact>
-    Public Sub SubTotalOTotalQueNoCuadranSeRechazan()
+    Public Sub ImportesQueNoCuadranSeRechazan()
         Dim ex = Assert.Throws(Of ArgumentException)(Function() Factura("subtotal.xml", 116, subTotal:=90))
         Assert.StartsWith("Error (Validación): El campo SubTotal del nodo Comprobante no coincide", ex.Message)
         ex = Assert.Throws(Of ArgumentException)(Function() Factura("total.xml", 120))
         Assert.StartsWith("Error (Validación): El campo Total del nodo Comprobante no coincide", ex.Message)
+        ex = Assert.Throws(Of ArgumentException)(Function() Factura("importe.xml", 166, subTotal:=150, importe:=150))
+        Assert.StartsWith("Error (Validación): El campo Importe del nodo Concepto supera el limite superior", ex.Message)
+    End Sub
+
+    <Fact>
+    Public Sub TrasladoExentoNoDescuentaDelSiguienteTraslado()
+        Dim impuestos As New Impuestos
+        impuestos.AgregarTraslado(Impuestos.opImpuestosTraslado.IEPS, 100, Impuestos.opImpuestosTipoFactor.Exento)
+        impuestos.AgregarTraslado(Impuestos.opImpuestosTraslado.IVA, 100, Impuestos.opImpuestosTipoFactor.Tasa, 0.16, 16)
+        Assert.EndsWith("|16.00|002|Tasa|0.160000|16.00|16.00||", Cadena(Factura("exento.xml", 116, impuestos:=impuestos)))
     End Sub
 
     <Fact>

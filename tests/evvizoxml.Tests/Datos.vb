@@ -58,14 +58,16 @@ Module Datos
         Return documento
     End Function
 
-    ''' <summary>Crea con CFDI.CrearXML un CFDI de ingreso sellado: un concepto de 100 con IVA de 16.</summary>
+    ''' <summary>Crea con CFDI.CrearXML un CFDI de ingreso sellado: un concepto de 1 x 100 con IVA de 16, o con los impuestos dados.</summary>
     Public Function Factura(nombre As String, total As Double, Optional complementos As CFDI.Complementos = Nothing, _
                              Optional iedu As CFDI.Conceptos.InstitucionEducativa = Nothing, Optional rfcEmisor As String = "XAXX010101000", _
-                             Optional subTotal As Double = 100) As String
-        Dim impuestos As New Impuestos
-        impuestos.AgregarTraslado(Impuestos.opImpuestosTraslado.IVA, 100, Impuestos.opImpuestosTipoFactor.Tasa, 0.16, 16)
+                             Optional subTotal As Double = 100, Optional importe As Double = 100, Optional impuestos As Impuestos = Nothing) As String
+        If impuestos Is Nothing Then
+            impuestos = New Impuestos
+            impuestos.AgregarTraslado(Impuestos.opImpuestosTraslado.IVA, 100, Impuestos.opImpuestosTipoFactor.Tasa, 0.16, 16)
+        End If
         Dim conceptos As New CFDI.Conceptos
-        conceptos.AgregarConcepto("84111506", 1, "E48", "Servicio", 100, 100, Nodo_Impuestos:=impuestos, Nodo_InstitucionEducativa:=iedu)
+        conceptos.AgregarConcepto("84111506", 1, "E48", "Servicio", 100, importe, Nodo_Impuestos:=impuestos, Nodo_InstitucionEducativa:=iedu)
         Dim archivo As String = Carpeta & nombre
         Call New CFDI().CrearXML(archivo, Carpeta & "csd.cer", Carpeta & "csd.key", Password,
                                  New CFDI.Comprobante(Fecha, subTotal, total, "MXN", "01", CFDI.Comprobante.opTipoDeComprobante.Ingreso, "06600"),

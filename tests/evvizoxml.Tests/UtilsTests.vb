@@ -12,6 +12,7 @@ Public Class UtilsTests
     Public Sub ValidarRFC()
         Assert.True(u.ValidarRFC("XAXX010101000"))
         Assert.False(u.ValidarRFC("XAXX011301000"))
+        Assert.False(u.ValidarRFC("XAXX010101000XYZ"))
     End Sub
 
     <Fact>
