@@ -59,10 +59,9 @@ Public Class Utils
             Throw New ArgumentException("Error (Utilidades): La contraseña de la Llave privada es incorrecta. Verifique su escritura")
         End Try
 
-        Dim objCert509 As New X509Certificate
         ' This runs outside any Try, so a malformed .cer throws its own exception type instead of
         ' ArgumentException.
-        objCert509 = X509Certificate.CreateFromCertFile(Certificado.Trim.ToLower)
+        Dim objCert509 As X509Certificate = X509Certificate.CreateFromCertFile(Certificado.Trim.ToLower)
 
         If sello.Length < 1 Then
             Throw New ArgumentException("Error (Utilidades): La contraseña de la Llave privada no ha sido indicada ó ha ocurrido un problema al verificar la información de la llave privada. Contacte a Soporte Técnico")

@@ -100,15 +100,13 @@ Module globales
     End Function
 
     Public Function CertBase64(certificado As String) As String
-        Dim cert1 As New X509Certificate
         Dim cert As X509Certificate = X509Certificate.CreateFromCertFile(certificado)
         Return Convert.ToBase64String(cert.GetRawCertData())
     End Function
 
     Public Function ConvertirCerABase64(Certificado As String, Tipo As Integer) As String
 
-        Dim Cer As New Security.Cryptography.X509Certificates.X509Certificate
-        Cer = X509Certificate.CreateFromCertFile(Certificado)
+        Dim Cer As X509Certificate = X509Certificate.CreateFromCertFile(Certificado)
 
         If Tipo = 0 Then
             vfcertxml = Cer.GetExpirationDateString
@@ -198,9 +196,7 @@ Module globales
     End Function
 
     Public Function FechExpCert(certificado As String) As String
-        Dim cert1 As New X509Certificate
         Dim cert As X509Certificate = X509Certificate.CreateFromCertFile(certificado)
-        Dim conve As String = cert.GetExpirationDateString
         Return cert.GetExpirationDateString
     End Function
 
@@ -210,8 +206,8 @@ Module globales
         Dim enc As New QRCodeEncoder
 
         enc.QRCodeEncodeMode = QRCodeEncoder.ENCODE_MODE.BYTE
-        enc.QRCodeScale = Convert.ToInt16("4")
-        enc.QRCodeVersion = Convert.ToInt16("8")
+        enc.QRCodeScale = 4
+        enc.QRCodeVersion = 8
         enc.QRCodeErrorCorrect = QRCodeEncoder.ERROR_CORRECTION.L
         Using imagen As Bitmap = enc.Encode(value)
             imagen.Save(ms, ImageFormat.Jpeg)
@@ -523,9 +519,8 @@ Module globales
             signEng.BlockUpdate(dataBytes, 0, dataBytes.Length)
 
             Dim sig2Bytes As Byte() = signEng.GenerateSignature()
-            Dim sigString2 As String = Convert.ToBase64String(sig2Bytes)
 
-            Return sigString2
+            Return Convert.ToBase64String(sig2Bytes)
 
         Catch ex As Exception
             Throw New Exception("Error (Utilidades): La contraseña establecida para la llave privada no es correcta")
@@ -539,9 +534,8 @@ Module globales
     End Function
 
     Public Function SerieCert(certificado As String) As String
-        Dim cert As New X509Certificate
+        Dim cert As X509Certificate = X509Certificate.CreateFromCertFile(certificado)
         Dim serie1 As String = ""
-        cert = X509Certificate.CreateFromCertFile(certificado)
 
         For x As Integer = 1 To cert.GetSerialNumberString.Length
             If x / 2 = CLng(Round(x / 2)) Then serie1 += (Mid(cert.GetSerialNumberString, x, 1))
@@ -552,9 +546,8 @@ Module globales
 
     Public Function SerieCertificado(Certificado As String) As String
 
-        Dim Cer As New Security.Cryptography.X509Certificates.X509Certificate
+        Dim Cer As X509Certificate = X509Certificate.CreateFromCertFile(Certificado)
         Dim serie As String = ""
-        Cer = X509Certificate.CreateFromCertFile(Certificado)
 
         For x As Integer = 1 To Cer.GetSerialNumberString.Length
 
@@ -601,7 +594,6 @@ Module globales
 
         Dim CaracteresValidos As String = "ABCDEFGHIJKLMNOPQRSTUVWXYZabcdefghijklmnopqrstuvwxyz0123456789+/="
         Dim PosibleBase64 As Boolean = True
-        Dim Length As Integer = Cadena.Length
 
         For i As Integer = 1 To Cadena.Length
             If PosibleBase64 Then
