@@ -459,14 +459,14 @@ Public Class CFDI
                                             ' written with 6 decimals (0.16 → "0.160000") and
                                             ' cuota with 2.
                                             If .TasaOCuota > -1 Then
-                                                Dim at_tasico As XmlAttribute = fileXML.CreateAttribute("TasaOCuota")
+                                                Dim at_tasa As XmlAttribute = fileXML.CreateAttribute("TasaOCuota")
 
                                                 If .TipoFactor.Trim().ToLower() = "tasa" Then
-                                                    at_tasico.Value = FormatNumber(.TasaOCuota, 6, , , TriState.False)
-                                                    Node_Ntraslado.Attributes.Append(at_tasico)
+                                                    at_tasa.Value = FormatNumber(.TasaOCuota, 6, , , TriState.False)
+                                                    Node_Ntraslado.Attributes.Append(at_tasa)
                                                 ElseIf .TipoFactor.Trim().ToLower() = "cuota" Then
-                                                    at_tasico.Value = FormatNumber(.TasaOCuota, 2, , , TriState.False)
-                                                    Node_Ntraslado.Attributes.Append(at_tasico)
+                                                    at_tasa.Value = FormatNumber(.TasaOCuota, 2, , , TriState.False)
+                                                    Node_Ntraslado.Attributes.Append(at_tasa)
                                                 End If
                                             End If
 
@@ -568,7 +568,7 @@ Public Class CFDI
                         With .vInstitucionEducativa
                             ' The iedu body goes inside cfdi:ComplementoConcepto, after
                             ' CuentaPredial.
-                            Dim Node_numeroInstituciones As XmlElement = fileXML.CreateElement("cfdi", "ComplementoConcepto", "http://www.sat.gob.mx/cfd/3")
+                            Dim Node_ComplementoConcepto As XmlElement = fileXML.CreateElement("cfdi", "ComplementoConcepto", "http://www.sat.gob.mx/cfd/3")
                             Dim Node_Instituciones As XmlElement = fileXML.CreateElement("iedu", "instEducativas", "http://www.sat.gob.mx/iedu")
                             Dim at_xmlns_iedu As XmlAttribute = fileXML.CreateAttribute("xmlns:iedu")
 
@@ -579,9 +579,9 @@ Public Class CFDI
                             at_version_iedu.Value = .version
                             Node_Instituciones.Attributes.Append(at_version_iedu)
 
-                            Dim at_numero As XmlAttribute = fileXML.CreateAttribute("nombreAlumno")
-                            at_numero.Value = .nombreAlumno
-                            Node_Instituciones.Attributes.Append(at_numero)
+                            Dim at_nombreAlumno As XmlAttribute = fileXML.CreateAttribute("nombreAlumno")
+                            at_nombreAlumno.Value = .nombreAlumno
+                            Node_Instituciones.Attributes.Append(at_nombreAlumno)
 
                             Dim at_curp As XmlAttribute = fileXML.CreateAttribute("CURP")
                             at_curp.Value = .CURP
@@ -602,9 +602,9 @@ Public Class CFDI
                                 Node_Instituciones.Attributes.Append(at_rfcpago)
                             End If
 
-                            Node_numeroInstituciones.AppendChild(Node_Instituciones)
+                            Node_ComplementoConcepto.AppendChild(Node_Instituciones)
 
-                            Node_Concepto.AppendChild(Node_numeroInstituciones)
+                            Node_Concepto.AppendChild(Node_ComplementoConcepto)
                         End With
                     End If
 
@@ -1181,7 +1181,7 @@ Public Class CFDI
         Thread.CurrentThread.CurrentCulture = New CultureInfo("es-MX")
 
         'Verificación Descuento del nodo Comprobante
-        If c.TipoDeComprobante = 0 Or c.TipoDeComprobante = 1 Then
+        If c.TipoDeComprobante = CFDI.Comprobante.opTipoDeComprobante.Ingreso Or c.TipoDeComprobante = CFDI.Comprobante.opTipoDeComprobante.Egreso Then
             ' Ingreso and Egreso (0 and 1) may carry a discount up to SubTotal. For any other
             ' type, Descuento must be absent, that is, still -1.
             If Math.Round(c.Descuento, 2) > Math.Round(c.SubTotal, 2) Then
@@ -1208,7 +1208,7 @@ Public Class CFDI
         End If
 
         'Verificación Total, CondicionesPago, Descuento, FormaPAgo y MetodoPago del nodo Comprobante
-        If c.TipoDeComprobante = 2 Then
+        If c.TipoDeComprobante = CFDI.Comprobante.opTipoDeComprobante.Traslado Then
 
             ' Traslado (2) documents must have a Total not above zero and no CondicionesDePago,
             ' Descuento, FormaPago or MetodoPago.
@@ -1447,21 +1447,21 @@ Public Class CFDI
 
         ' Hold the local tax totals from an ImpuestosLocales complement (IsType 2). They are used
         ' only in the Total check below.
-        Dim importeComercioExteriorTraslado As Double = 0
-        Dim importeComercioExteriorRetencion As Double = 0
+        Dim importeImpLocalesTraslado As Double = 0
+        Dim importeImpLocalesRetencion As Double = 0
 
-        'Valida Complemento Comercio Exterior Implocal
+        'Valida Complemento Impuestos Locales
         If IsNothing(com) = False Then
             If com.IsType() = 2 Then
                 With CType(com.Value(), evvizo.xml.CFDI.Complementos.ImpuestosLocales)
                     ' Index 0 of each ImpuestosLocales array is an unused slot, so summing starts
                     ' at 1.
-                    For iitracno = 1 To .ImportedeRetencion.Length - 1
-                        importeComercioExteriorRetencion = importeComercioExteriorRetencion + .ImportedeRetencion(iitracno)
+                    For ilocren = 1 To .ImportedeRetencion.Length - 1
+                        importeImpLocalesRetencion = importeImpLocalesRetencion + .ImportedeRetencion(ilocren)
                     Next
 
-                    For iitinco = 1 To .ImportedeTraslado.Length - 1
-                        importeComercioExteriorTraslado = importeComercioExteriorTraslado + .ImportedeTraslado(iitinco)
+                    For ilocras = 1 To .ImportedeTraslado.Length - 1
+                        importeImpLocalesTraslado = importeImpLocalesTraslado + .ImportedeTraslado(ilocras)
                     Next
                 End With
             End If
@@ -1494,7 +1494,7 @@ Public Class CFDI
         End If
 
         'Verificación Descuento mas Retenidos mayor a comprobante.total (No existe validacion para garantirzar que el importe menos las retenciones no me dé en negativo)
-        If Math.Round(c.Total, 2) > Math.Round(sumImpConceptos + sumImpTraslados_in_Conceptos + importeComercioExteriorTraslado - (sumDescConceptos + sumImpRetenidos_in_Conceptos + importeComercioExteriorRetencion), 2) Or Math.Round(c.Total, 2) < Math.Round(sumImpConceptos + sumImpTraslados_in_Conceptos + importeComercioExteriorTraslado - (sumDescConceptos + sumImpRetenidos_in_Conceptos + importeComercioExteriorRetencion), 2) Then
+        If Math.Round(c.Total, 2) > Math.Round(sumImpConceptos + sumImpTraslados_in_Conceptos + importeImpLocalesTraslado - (sumDescConceptos + sumImpRetenidos_in_Conceptos + importeImpLocalesRetencion), 2) Or Math.Round(c.Total, 2) < Math.Round(sumImpConceptos + sumImpTraslados_in_Conceptos + importeImpLocalesTraslado - (sumDescConceptos + sumImpRetenidos_in_Conceptos + importeImpLocalesRetencion), 2) Then
             ' Total must equal, after rounding to 2 decimals: importes + concept traslados + local
             ' traslados − (discounts + concept retentions + local retentions). Example: importes
             ' 100.00, IVA traslado 16.00, discount 10.00 and retention 10.67 give Total 95.33.
@@ -1509,7 +1509,7 @@ Public Class CFDI
                 Throw New System.ArgumentException("Error (Validación): El nodo CfdiRelacionados debe contener por lo menos una relación de UUID")
             End If
         Else
-            If c.TipoDeComprobante = 1 Then
+            If c.TipoDeComprobante = CFDI.Comprobante.opTipoDeComprobante.Egreso Then
                 Throw New System.ArgumentException("Error (Validación): El nodo CfdiRelacionados debe existir cuando el TipoDeComprobante es 'E'")
             End If
         End If
@@ -1618,7 +1618,7 @@ Public Class CFDI
             Public Sub New(TipoOperacion As optipoOperacion)
                 ' Throws only when both inequalities hold, so compra (0) and venta (1) are the
                 ' only values that pass.
-                If TipoOperacion <> 0 And TipoOperacion <> optipoOperacion.venta Then
+                If TipoOperacion <> optipoOperacion.compra And TipoOperacion <> optipoOperacion.venta Then
                     Throw New System.ArgumentException("Error (Divisas): El campo Operacion solo puede ser de tipo compra ó venta")
                 End If
 
@@ -1780,23 +1780,23 @@ Public Class CFDI
 
                 ' The current Length is the index the new entry takes, since slot 0 is reserved;
                 ' after the first call Length is 2 and the entry sits at index 1.
-                Dim postRenido As Integer = vImpLocRetenido.Length
+                Dim posRetenido As Integer = vImpLocRetenido.Length
 
 
                 ' All three arrays grow together, so one index addresses the name, importe and
                 ' tasa of the same entry.
-                ReDim Preserve vImpLocRetenido(postRenido)
+                ReDim Preserve vImpLocRetenido(posRetenido)
 
-                ReDim Preserve vImporteRetencion(postRenido)
+                ReDim Preserve vImporteRetencion(posRetenido)
 
-                ReDim Preserve vTasadeRetencion(postRenido)
+                ReDim Preserve vTasadeRetencion(posRetenido)
 
-                vImpLocRetenido(postRenido) = Impuesto.Trim()
+                vImpLocRetenido(posRetenido) = Impuesto.Trim()
                 ' Importe and tasa are rounded to 2 decimals by formatting and converting back, so
                 ' 10.456 is stored as 10.46. The conversion uses the caller's current culture;
                 ' this class sets none.
-                vImporteRetencion(postRenido) = FormatNumber(ImporteDeRetencion, 2, , , TriState.UseDefault)
-                vTasadeRetencion(postRenido) = FormatNumber(TasaDeRetencion, 2, , , TriState.UseDefault)
+                vImporteRetencion(posRetenido) = FormatNumber(ImporteDeRetencion, 2, , , TriState.UseDefault)
+                vTasadeRetencion(posRetenido) = FormatNumber(TasaDeRetencion, 2, , , TriState.UseDefault)
 
                 ' TotaldeRetenciones sums the rounded importes, not the raw inputs: 1.004 + 1.004
                 ' gives 2.00.
@@ -1819,17 +1819,17 @@ Public Class CFDI
                 End If
 
                 ' Same slot-0 layout as the retention arrays.
-                Dim postRaslado As Integer = vImpLocTraslado.Length
+                Dim posTraslado As Integer = vImpLocTraslado.Length
 
-                ReDim Preserve vImpLocTraslado(postRaslado)
+                ReDim Preserve vImpLocTraslado(posTraslado)
 
-                ReDim Preserve vImporteTraslado(postRaslado)
+                ReDim Preserve vImporteTraslado(posTraslado)
 
-                ReDim Preserve vTasadeTraslado(postRaslado)
+                ReDim Preserve vTasadeTraslado(posTraslado)
 
-                vImpLocTraslado(postRaslado) = Impuesto.Trim()
-                vImporteTraslado(postRaslado) = FormatNumber(ImporteDeTraslado, 2, , , TriState.UseDefault)
-                vTasadeTraslado(postRaslado) = FormatNumber(TasaDeTraslado, 2, , , TriState.UseDefault)
+                vImpLocTraslado(posTraslado) = Impuesto.Trim()
+                vImporteTraslado(posTraslado) = FormatNumber(ImporteDeTraslado, 2, , , TriState.UseDefault)
+                vTasadeTraslado(posTraslado) = FormatNumber(TasaDeTraslado, 2, , , TriState.UseDefault)
 
                 vTotaldeTraslados = vTotaldeTraslados + FormatNumber(ImporteDeTraslado, 2, , , TriState.UseDefault)
 
