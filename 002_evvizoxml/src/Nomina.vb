@@ -1516,21 +1516,21 @@ Public Class Nomina
             If Nomina.TotalDeducciones > -1 Then
                 DeduccionesTotalesNomina = Nomina.TotalDeducciones
             Else
-                DeduccionesTotalesNomina = CDbl(0)
+                DeduccionesTotalesNomina = 0
             End If
 
             Dim OtrosPagosTotalesNomina As Double
             If Nomina.TotalOtrosPagos > -1 Then
                 OtrosPagosTotalesNomina = Nomina.TotalOtrosPagos
             Else
-                OtrosPagosTotalesNomina = CDbl(0)
+                OtrosPagosTotalesNomina = 0
             End If
 
             Dim PercepcionesTotalesNomina As Double
             If Nomina.TotalPercepciones > -1 Then
                 PercepcionesTotalesNomina = Nomina.TotalPercepciones
             Else
-                PercepcionesTotalesNomina = CDbl(0)
+                PercepcionesTotalesNomina = 0
             End If
 
             Dim xAttSubTotal = docXML.CreateAttribute("SubTotal")
@@ -1783,9 +1783,9 @@ Public Class Nomina
 
                 Dim elemReceptorNomina As XmlElement = docXML.CreateElement("nomina12", "Receptor", "http://www.sat.gob.mx/nomina12")
 
-                Dim xAttCuip As XmlAttribute = docXML.CreateAttribute("Curp")
-                xAttCuip.Value = Nomina.ValorReceptor.Curp
-                elemReceptorNomina.Attributes.Append(xAttCuip)
+                Dim xAttCurp As XmlAttribute = docXML.CreateAttribute("Curp")
+                xAttCurp.Value = Nomina.ValorReceptor.Curp
+                elemReceptorNomina.Attributes.Append(xAttCurp)
 
                 If Nomina.ValorReceptor.NumSeguridadSocial.Length > 0 Then
                     Dim xAttNumSeguridadSocial As XmlAttribute = docXML.CreateAttribute("NumSeguridadSocial")
@@ -2053,19 +2053,19 @@ Public Class Nomina
 
                     ' Pension amounts are written only when positive. The constructor refuses
                     ' negatives and defaults these amounts to 0, so 0 means "not given".
-                    If JubilacionPensionRetiroNomina.TotalUnaExhibicion > CDbl(0) Then
+                    If JubilacionPensionRetiroNomina.TotalUnaExhibicion > 0 Then
                         Dim xAttTotalUnaExhibicion As XmlAttribute = docXML.CreateAttribute("TotalUnaExhibicion")
                         xAttTotalUnaExhibicion.Value = ValidarDecimales(JubilacionPensionRetiroNomina.TotalUnaExhibicion)
                         elemJubilacionPensionRetiroNomina.Attributes.Append(xAttTotalUnaExhibicion)
                     End If
 
-                    If JubilacionPensionRetiroNomina.TotalParcialidad > CDbl(0) Then
+                    If JubilacionPensionRetiroNomina.TotalParcialidad > 0 Then
                         Dim xAttTotalPacialidad As XmlAttribute = docXML.CreateAttribute("TotalParcialidad")
                         xAttTotalPacialidad.Value = ValidarDecimales(JubilacionPensionRetiroNomina.TotalParcialidad)
                         elemJubilacionPensionRetiroNomina.Attributes.Append(xAttTotalPacialidad)
                     End If
 
-                    If JubilacionPensionRetiroNomina.MontoDiario > CDbl(0) Then
+                    If JubilacionPensionRetiroNomina.MontoDiario > 0 Then
                         Dim xAttMontoDiario As XmlAttribute = docXML.CreateAttribute("MontoDiario")
                         xAttMontoDiario.Value = ValidarDecimales(JubilacionPensionRetiroNomina.MontoDiario)
                         elemJubilacionPensionRetiroNomina.Attributes.Append(xAttMontoDiario)
@@ -2122,13 +2122,13 @@ Public Class Nomina
                 ' This total is written only when above 0, whereas VerificarNomina treats
                 ' anything above -1 as declared. A declared 0 is therefore omitted from the
                 ' XML; the same holds for TotalImpuestosRetenidos.
-                If Nomina.ValorDeducciones.TotalOtrasDeducciones > CDbl(0) Then
+                If Nomina.ValorDeducciones.TotalOtrasDeducciones > 0 Then
                     Dim xAttOtrasDeduccionesTotalesNomina As XmlAttribute = docXML.CreateAttribute("TotalOtrasDeducciones")
                     xAttOtrasDeduccionesTotalesNomina.Value = ValidarDecimales(Nomina.ValorDeducciones.TotalOtrasDeducciones)
                     elemDeduccionesNomina.Attributes.Append(xAttOtrasDeduccionesTotalesNomina)
                 End If
 
-                If Nomina.ValorDeducciones.TotalImpuestosRetenidos > CDbl(0) Then
+                If Nomina.ValorDeducciones.TotalImpuestosRetenidos > 0 Then
                     Dim xAttImpuestosRetenidosTotalesNomina As XmlAttribute = docXML.CreateAttribute("TotalImpuestosRetenidos")
                     xAttImpuestosRetenidosTotalesNomina.Value = ValidarDecimales(Nomina.ValorDeducciones.TotalImpuestosRetenidos)
                     elemDeduccionesNomina.Attributes.Append(xAttImpuestosRetenidosTotalesNomina)
@@ -2715,7 +2715,7 @@ Public Class Nomina
         End If
 
         If n.ValorReceptor.Count > 1 Then
-            Dim porcSumaNom = CDbl(0)
+            Dim porcSumaNom As Double = 0
             For i As Integer = 1 To n.ValorReceptor.Count - 1
                 Dim SubContratacion As Complemento.NominaReceptor.NominaReceptorSubContratacion = n.ValorReceptor.Value(i)
                 porcSumaNom = porcSumaNom + SubContratacion.PorcentajeTiempo
@@ -2724,7 +2724,7 @@ Public Class Nomina
             ' significant digits, so binary leftovers such as 33.3 + 33.3 + 33.4 still print
             ' as "100". A PorcentajeTiempo outside 0 to 100 was stored as 0 and makes the sum
             ' fall short.
-            If CStr(porcSumaNom) <> CStr(100) Then
+            If CStr(porcSumaNom) <> "100" Then
                 Throw New System.ArgumentException("Error (Nomina - Verificación): El campo PorcentajeTiempo del nodo Nomina.Receptor.SubContratacion debe sumar un total de 100 entre todas sus lineas")
             End If
         End If
@@ -2747,11 +2747,11 @@ Public Class Nomina
 
             If n.ValorPercepciones.Count > 1 Then
 
-                Dim SumaPercepcionesLineas As Double = CDbl(0)
-                Dim SumaPercepcionesSeparacion As Double = CDbl(0)
-                Dim SumaPercepcionesJubilacion As Double = CDbl(0)
-                Dim SumaPercepcionesJubilacionPensionRetiro As Double = CDbl(0)
-                Dim SumaPercepcionesJubilacionPensionRetiroExento As Double = CDbl(0)
+                Dim SumaPercepcionesLineas As Double = 0
+                Dim SumaPercepcionesSeparacion As Double = 0
+                Dim SumaPercepcionesJubilacion As Double = 0
+                Dim SumaPercepcionesJubilacionPensionRetiro As Double = 0
+                Dim SumaPercepcionesJubilacionPensionRetiroExento As Double = 0
                 Dim ExisteSeparacion As Boolean = False
                 Dim ExisteJubilacion As Boolean = False
 
@@ -2786,7 +2786,7 @@ Public Class Nomina
                             ' sum of ImporteMonetario. The test repeats for each "014" line.
                             If n.ExisteIncapacidades Then
                                 If n.ValorIncapacidades.Count > 1 Then
-                                    Dim SumaIncapacidadPorcentaje As Double = CDbl(0)
+                                    Dim SumaIncapacidadPorcentaje As Double = 0
                                     For j As Integer = 1 To n.ValorIncapacidades.Count - 1
                                         Dim objIncapacidades As Complemento.NominaIncapacidades.NominaIncapacidadesIncapacidad = n.ValorIncapacidades.Value(j)
                                         SumaIncapacidadPorcentaje = SumaIncapacidadPorcentaje + objIncapacidades.ImporteMonetario
@@ -2854,7 +2854,7 @@ Public Class Nomina
                                 ' TotalUnaExhibicion together with a positive MontoDiario or
                                 ' TotalParcialidad is refused. A missing node is caught after
                                 ' the loop.
-                                If n.ValorPercepciones.ValueAt.TotalUnaExhibicion <= CDbl(0) And (n.ValorPercepciones.ValueAt.MontoDiario > CDbl(0) Or n.ValorPercepciones.ValueAt.TotalParcialidad > CDbl(0)) Then
+                                If n.ValorPercepciones.ValueAt.TotalUnaExhibicion <= 0 And (n.ValorPercepciones.ValueAt.MontoDiario > 0 Or n.ValorPercepciones.ValueAt.TotalParcialidad > 0) Then
                                     Throw New System.ArgumentException("Error (Nomina - Verificación): El campo TotalUnaExhibicion del nodo JubilacionPensionRetiro debe ir declarado, mientras que el campo MontoDiario y TotalParcialidad no deben existir")
                                 End If
                             End If
@@ -2876,7 +2876,7 @@ Public Class Nomina
                                 ' For 044 the reverse applies: a positive TotalUnaExhibicion
                                 ' together with a zero MontoDiario or TotalParcialidad is
                                 ' refused.
-                                If n.ValorPercepciones.ValueAt.TotalUnaExhibicion > CDbl(0) And (n.ValorPercepciones.ValueAt.MontoDiario <= CDbl(0) Or n.ValorPercepciones.ValueAt.TotalParcialidad <= CDbl(0)) Then
+                                If n.ValorPercepciones.ValueAt.TotalUnaExhibicion > 0 And (n.ValorPercepciones.ValueAt.MontoDiario <= 0 Or n.ValorPercepciones.ValueAt.TotalParcialidad <= 0) Then
                                     Throw New System.ArgumentException("Error (Nomina - Verificación): El campo TotalParcialidad y MontoDiario del nodo JubilacionPensionRetiro debe ir declarado, mientras que el campo TotalUnaExhibicion no deben existir")
                                 End If
                             End If
@@ -2929,7 +2929,7 @@ Public Class Nomina
                 ' receipt made only of separation or pension lines skips it. For example, a
                 ' 8000 line of another type plus a 2000 line of type 022 leaves 8000, so
                 ' TotalSueldos must be 8000.00.
-                If Round(SumaPercepcionesLineas - (SumaPercepcionesJubilacion + SumaPercepcionesSeparacion), 2) > CDbl(0) Then
+                If Round(SumaPercepcionesLineas - (SumaPercepcionesJubilacion + SumaPercepcionesSeparacion), 2) > 0 Then
 
                     If Round(SumaPercepcionesLineas - (SumaPercepcionesJubilacion + SumaPercepcionesSeparacion), 2) > Round(valSueldosTotal, 2) _
                         Or Round(SumaPercepcionesLineas - (SumaPercepcionesJubilacion + SumaPercepcionesSeparacion), 2) < Round(valSueldosTotal, 2) Then
@@ -2978,7 +2978,7 @@ Public Class Nomina
                 If Not ExisteSeparacion Then
                     ' Without separation lines, TotalSeparacionIndemnizacion must be left at
                     ' -1; even 0 counts as declared.
-                    If n.ValorPercepciones.TotalSeparacionIndemnizacion >= CDbl(0) Then
+                    If n.ValorPercepciones.TotalSeparacionIndemnizacion >= 0 Then
                         Throw New System.ArgumentException("Error (Nomina - Verificación): El campo TotalSeparacionIndemnizacion del nodo Nomina.Percepciones no debe existir cuando no hay TipoPercepcion '022', '023' y '025'")
                     End If
                 Else
@@ -2990,7 +2990,7 @@ Public Class Nomina
                 If Not ExisteJubilacion Then
                     ' Without 039 or 044 lines, TotalJubilacionPensionRetiro must be left at
                     ' -1; even 0 counts as declared.
-                    If n.ValorPercepciones.TotalJubilacionPensionRetiro >= CDbl(0) Then
+                    If n.ValorPercepciones.TotalJubilacionPensionRetiro >= 0 Then
                         Throw New System.ArgumentException("Error (Nomina - Verificación): El campo TotalJubilacionPensionRetiro del nodo Nomina.Percepciones no debe existir cuando no hay TipoPercepcion '039' y '044'")
                     End If
                 Else
@@ -3008,8 +3008,8 @@ Public Class Nomina
         If n.ExisteDeducciones Then
             If n.ValorDeducciones.Count > 1 Then
 
-                Dim SumaDeduccionesIplt As Double = CDbl(0)
-                Dim SumaDeduccionesOtras As Double = CDbl(0)
+                Dim SumaDeduccionesIplt As Double = 0
+                Dim SumaDeduccionesOtras As Double = 0
 
                 For i As Integer = 1 To n.ValorDeducciones.Count - 1
 
@@ -3032,7 +3032,7 @@ Public Class Nomina
                             ' repeats for each "006" line.
                             If n.ExisteIncapacidades Then
                                 If n.ValorIncapacidades.Count > 1 Then
-                                    Dim sumaIncapacidad As Double = CDbl(0)
+                                    Dim sumaIncapacidad As Double = 0
                                     For j As Integer = 1 To n.ValorIncapacidades.Count - 1
                                         Dim objIncapacidad As Complemento.NominaIncapacidades.NominaIncapacidadesIncapacidad = n.ValorIncapacidades.Value(j)
                                         sumaIncapacidad = sumaIncapacidad + objIncapacidad.ImporteMonetario
@@ -3058,7 +3058,7 @@ Public Class Nomina
                 ' TotalImpuestosRetenidos (0 when -1) must equal the sum of the "002" amounts.
                 ' When there are no "002" lines, the message says the total must be omitted.
                 If Round(valImpuestosRetenidosTotal, 2) > Round(SumaDeduccionesIplt, 2) Or Round(valImpuestosRetenidosTotal, 2) < Round(SumaDeduccionesIplt, 2) Then
-                    If Round(SumaDeduccionesIplt, 2) = CDbl(0) Then
+                    If Round(SumaDeduccionesIplt, 2) = 0 Then
                         Throw New System.ArgumentException("Error (Nomina - Verificación): El campo TotalImpuestosRetenidos del nodo Nomina.Deducciones no debe existir cuando no hay TipoDeduccion '002'")
                     Else
                         Throw New System.ArgumentException("Error (Nomina - Verificación): El campo TotalImpuestosRetenidos del nodo Nomina.Deducciones debe ser igual a la suma de Importes de todas las deducciones con TipoDeduccion '002'")
@@ -3080,7 +3080,7 @@ Public Class Nomina
 
             If n.ValorOtrosPagos.Count > 1 Then
 
-                Dim SumaOtrosPagos As Double = CDbl(0)
+                Dim SumaOtrosPagos As Double = 0
 
                 For i As Integer = 1 To n.ValorOtrosPagos.Count - 1
 
@@ -3088,7 +3088,7 @@ Public Class Nomina
 
                     ' The OtroPago constructor already requires Importe > 0. Here it is tested
                     ' after rounding to two decimals, so 0.004 fails.
-                    If Round(objOtrosPagos.Importe, 2) <= CDbl(0) Then
+                    If Round(objOtrosPagos.Importe, 2) <= 0 Then
                         Throw New System.ArgumentException("Error (Nomina - Verificación): El campo Importe del nodo Nomina.Deducciones.Deduccion debe ser mayor a cero")
                     End If
 
